@@ -3,4 +3,6 @@ Public Interface IDescribable
     ''' Nothing here forbids null or empty results, so callers handle both.
     ''' </summary>
     Function GetDescription() As String
+    Function GetId() As Integer
+    Function GetDongleType() As String
 End Interface

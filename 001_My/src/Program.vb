@@ -1,5 +1,7 @@
 Module CommandLineHelper
 
+    Private Const fOptDebug As String = "/debug"
+
     ''' <summary>
     ''' True if any argument, the executable path included, equals fOptDebug.
     ''' </summary>
