@@ -7,7 +7,7 @@ Public NotInheritable Class DongleInfo
     Private _id As Integer
     Private _serialNumber As String
     Private _features As String
-    Private _dongleType As String
+    Private _dongleType As String = String.Empty
     Private _memory As Integer
     Private _extended As Boolean
 
