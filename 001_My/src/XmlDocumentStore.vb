@@ -28,7 +28,7 @@ Public MustInherit Class XmlDocumentStore
     End Sub
 
     Protected Sub CreateDocument()
-        _document = New System.Xml.Linq.XDocument(New System.Xml.Linq.XDeclaration("1.0", "utf-8", "true"))
+        _document = New System.Xml.Linq.XDocument(New System.Xml.Linq.XDeclaration("1.0", "utf-8", "yes"))
         _rootElement = New System.Xml.Linq.XElement(System.Xml.Linq.XName.Get(GetRootName))
         _document.Add(_rootElement)
     End Sub
