@@ -21,14 +21,17 @@ Public Class CommunicatorTests
         Public ReceivedFlags() As Byte
         Public Errors As Integer
         Private _delay As Integer
+        Private _failWith As String
 
-        Public Sub New(Optional ByVal callTimeout As Integer = 5000, Optional ByVal delay As Integer = 0)
+        Public Sub New(Optional ByVal callTimeout As Integer = 5000, Optional ByVal delay As Integer = 0, Optional ByVal failWith As String = Nothing)
             MyBase.New(TypeByte, 1, 1, 0, callTimeout, Sub(ex As Exception) Return)
             _delay = delay
+            _failWith = failWith
         End Sub
 
         Protected Overrides Function HandleRequest(ByVal flags() As Byte, ByVal data As String, ByRef stream As BaseprotocolStream, ByRef err As Exception) As ResponseBase
             Thread.Sleep(_delay)
+            If _failWith IsNot Nothing Then Throw New InvalidOperationException(_failWith)
             Received.Add(data) : ReceivedFlags = flags
             Return New ResponseBase(TypeByte, 1, flags, 1, StrReverse(data))
         End Function
@@ -78,6 +81,21 @@ Public Class CommunicatorTests
 
         Public Sub New(ByVal message As String)
             MyBase.New(TypeByte, Nothing, 0, message)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Runs what an Async Sub posts at once and drops what it throws, which would otherwise end the
+    ''' test process.
+    ''' </summary>
+    Private Class CatchingContext
+        Inherits SynchronizationContext
+
+        Public Overrides Sub Post(ByVal d As SendOrPostCallback, ByVal state As Object)
+            Try
+                d(state)
+            Catch ex As Exception
+            End Try
         End Sub
     End Class
 
@@ -135,10 +153,11 @@ Public Class CommunicatorTests
         Using server As CommunicatorServer = StartServer(port, serverHandler)
             Dim clientHandler As New RecordingHandler()
             NewClient(port, clientHandler).SendRequest(New Request(TypeByte, {5}, 1, "Grüße"), Nothing)
+            NewClient(port, clientHandler).SendRequest(New Request(TypeByte, {5}, 1, ""), Nothing)
 
-            Assert.Equal({"Grüße"}, serverHandler.Received)
+            Assert.Equal({"Grüße", ""}, serverHandler.Received)
             Assert.Equal({CByte(5)}, serverHandler.ReceivedFlags)
-            Assert.Equal({"eßürG"}, clientHandler.Received)
+            Assert.Equal({"eßürG", ""}, clientHandler.Received)
             Assert.Equal({CByte(5)}, clientHandler.ReceivedFlags)
         End Using
     End Sub
@@ -147,8 +166,10 @@ Public Class CommunicatorTests
     Public Sub ProtocolErrorsReachTheServerCallbackAndTheClient()
         Dim port As Integer = FreePort()
         Using server As CommunicatorServer = StartServer(port, New RecordingHandler())
-            ' A type byte that no server handler has.
-            Assert.Throws(Of CommunicatorAggregateException)(Sub() NewClient(port, New RecordingHandler()).SendRequest(New Request(99, Nothing, 0, "x"), Nothing))
+            ' A type byte that no server handler has. The client's read error sits directly in
+            ' the aggregate, after the stream state.
+            Dim thrown As CommunicatorAggregateException = Assert.Throws(Of CommunicatorAggregateException)(Sub() NewClient(port, New RecordingHandler()).SendRequest(New Request(99, Nothing, 0, "x"), Nothing))
+            Assert.IsType(Of MessageHandlerAggregateException)(thrown.InnerExceptions(1))
             Assert.NotNull(WaitForServerError())
             Thread.Sleep(200)
             While _serverErrors.TryDequeue(Nothing) : End While
@@ -166,6 +187,14 @@ Public Class CommunicatorTests
             Dim lengthError As Exception = WaitForServerError()
             Assert.IsType(Of MessageHandlerException)(lengthError)
             Assert.Contains((MessageIOBase.MaxMsgLength + 1).ToString(), lengthError.Message)
+            Thread.Sleep(200)
+            While _serverErrors.TryDequeue(Nothing) : End While
+
+            ' A negative declared text length, followed by one character.
+            SendRaw(port, {TypeByte, 0, 0, 255, 255, 255, 255, 65, 0})
+            lengthError = WaitForServerError()
+            Assert.IsType(Of MessageHandlerException)(lengthError)
+            Assert.Contains("-1", lengthError.Message)
         End Using
     End Sub
 
@@ -188,6 +217,15 @@ Public Class CommunicatorTests
     End Sub
 
     <Fact>
+    Public Sub HandlerExceptionsReachTheServerCallback()
+        Dim port As Integer = FreePort()
+        Using server As CommunicatorServer = StartServer(port, New RecordingHandler(failWith:="handler failed"))
+            Assert.ThrowsAny(Of Exception)(Sub() NewClient(port, New RecordingHandler()).SendRequest(New Request(TypeByte, {0}, 1, "x"), Nothing))
+            Assert.Contains("handler failed", WaitForServerError().ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GenericHandlerKeepsTheReplacedReferenceObject()
         Dim port As Integer = FreePort()
         Dim handler As New GenericHandler With {.ReferenceObject = "before"}
@@ -204,14 +242,39 @@ Public Class CommunicatorTests
     End Sub
 
     <Fact>
-    Public Sub StopServerFreesThePort()
+    Public Sub StopServerFreesThePortAndRunServerStartsAgain()
         Dim port As Integer = FreePort()
-        Dim server As CommunicatorServer = StartServer(port, New RecordingHandler())
+        Dim handler As New RecordingHandler()
+        Dim server As CommunicatorServer = StartServer(port, handler)
         server.StopServer()
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
         listener.Stop()
+
+        server.RunServer()
+        NewClient(port, New RecordingHandler()).SendRequest(New Request(TypeByte, {0}, 1, "again"), Nothing)
+        Assert.Equal({"again"}, handler.Received)
         server.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub RunServerStartsAgainAfterTheFirstStartFailed()
+        Dim port As Integer = FreePort()
+        Dim blocker As New TcpListener(IPAddress.Loopback, port)
+        blocker.Start()
+        Dim handler As New RecordingHandler()
+        Dim previous As SynchronizationContext = SynchronizationContext.Current
+        SynchronizationContext.SetSynchronizationContext(New CatchingContext())
+        Try
+            Using server As CommunicatorServer = StartServer(port, handler)
+                blocker.Stop()
+                server.RunServer()
+                NewClient(port, New RecordingHandler()).SendRequest(New Request(TypeByte, {0}, 1, "second start"), Nothing)
+                Assert.Equal({"second start"}, handler.Received)
+            End Using
+        Finally
+            SynchronizationContext.SetSynchronizationContext(previous)
+        End Try
     End Sub
 
     <Fact>

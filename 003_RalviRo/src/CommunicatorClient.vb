@@ -43,15 +43,13 @@ Public Class CommunicatorClient : Inherits CommunicatorBase
                 End Try
             End If
 
+            Dim err As Exception = Nothing
             Try
-                Dim err As Exception = Nothing
                 ReadMessage(stream, err)
-                ' This throw is inside the Try, so the Catch below wraps it again and err ends up
-                ' inside two aggregates.
-                If err IsNot Nothing Then Throw New CommunicatorAggregateException("Error while reading response.", New Exception() {_MessageHandlerGeneral.CreateStreamException(stream), err})
             Catch ex As Exception
                 Throw New CommunicatorAggregateException("Error while reading response.", New Exception() {_MessageHandlerGeneral.CreateStreamException(stream), ex})
             End Try
+            If err IsNot Nothing Then Throw New CommunicatorAggregateException("Error while reading response.", New Exception() {_MessageHandlerGeneral.CreateStreamException(stream), err})
 
         Finally
             ' Runs even when connecting failed, so CloseBaseConnection must cope with there being

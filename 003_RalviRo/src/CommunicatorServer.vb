@@ -9,7 +9,8 @@ Public Class CommunicatorServer
 
     ''' <summary>
     ''' Cancelling this source makes the token wait in ListenLoop throw OperationCanceledException,
-    ''' which is the way the loop ends. It is created once, in the constructor.
+    ''' which is the way the loop ends. RunServer replaces a cancelled one, so the server can start
+    ''' again.
     ''' </summary>
     Private _cancellation As CancellationTokenSource
     Private _isRunning As Boolean = False
@@ -55,6 +56,7 @@ Public Class CommunicatorServer
             Try
                 ' The flag is set before Start, so a second call during startup is rejected.
                 _isRunning = True
+                If _cancellation.IsCancellationRequested Then _cancellation = New CancellationTokenSource
                 _server.Start()
                 Log("{012CD7E6-39B0-426D-A13D-4DE550D79BB1}")
 
@@ -65,6 +67,7 @@ Public Class CommunicatorServer
                 Log("{BB18CA55-97E2-4394-8554-5A5FEFBB03CD}")
                 _isRunning = False
             Catch ex As Exception
+                _isRunning = False
                 ' If stopping the server fails as well, both exceptions are reported together
                 ' instead of the original one alone.
                 Try

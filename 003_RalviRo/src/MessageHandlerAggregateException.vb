@@ -5,7 +5,7 @@ Public Class MessageHandlerAggregateException
     Inherits AggregateException
 
     ''' <summary>
-    ''' Keeps both the reader failure and the exception built while closing the stream.
+    ''' Keeps both the failure and the exception built while closing the stream.
     ''' </summary>
     Public Sub New(ByVal message As String, ByVal innerExceptions As IEnumerable(Of Exception))
         MyBase.New(message, innerExceptions)

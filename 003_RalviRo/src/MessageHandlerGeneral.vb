@@ -86,7 +86,7 @@ Public Class MessageHandlerGeneral
             ' Any other failure, including a handler exception rethrown by WorkOnIncomingMessage,
             ' becomes a generic error response. The stream is closed in the process.
             Dim exContainer As MessageHandlerException = CreateProtocolStreamException(stream)
-            error_object = New MessageHandlerException("{66486A3B-C05F-4798-8105-84FAA159B4B0}", exContainer)
+            error_object = New MessageHandlerAggregateException("{66486A3B-C05F-4798-8105-84FAA159B4B0}", {ex, exContainer})
             Return CreateErrorResponse(error_object.Message, error_object)
         End Try
     End Function

@@ -174,8 +174,8 @@ Public MustInherit Class MessageHandlerSpecific
             Return False
         End Try
 
-        ' Upper bound is 1,048,576 bytes, which is 524,288 UTF-16 code units of text.
-        If intLengthMsg <= MaxMsgLength Then
+        ' From 0 up to 1,048,576 bytes, which is 524,288 UTF-16 code units of text.
+        If intLengthMsg >= 0 AndAlso intLengthMsg <= MaxMsgLength Then
             Return True
         Else
             Dim exContainer As MessageHandlerException = CreateProtocolStreamException(reader.GetStream())
@@ -187,9 +187,10 @@ Public MustInherit Class MessageHandlerSpecific
     End Function
 
     Private Function ReadMsgString(ByVal reader As ByteReaderBase, ByVal intMSGLength As Int32, ByRef ErrorResponse As ErrorResponse, ByRef doException As Exception) As String
-        Dim bytMsg() As Byte = Nothing
+        Dim bytMsg() As Byte = {}
         Try
-            bytMsg = reader.ReadExact(intMSGLength)
+            ' ReadExact reads at least one byte, so an empty text is not read at all.
+            If intMSGLength > 0 Then bytMsg = reader.ReadExact(intMSGLength)
         Catch ex As ByteReaderException
             'MessageHandler is the receiver
             Dim exContainer As MessageHandlerException = CreateProtocolStreamException(reader.GetStream())
