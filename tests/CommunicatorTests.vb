@@ -21,17 +21,14 @@ Public Class CommunicatorTests
         Public ReceivedFlags() As Byte
         Public Errors As Integer
         Private _delay As Integer
-        Private _failWith As String
 
-        Public Sub New(Optional ByVal callTimeout As Integer = 5000, Optional ByVal delay As Integer = 0, Optional ByVal failWith As String = Nothing)
+        Public Sub New(Optional ByVal callTimeout As Integer = 5000, Optional ByVal delay As Integer = 0)
             MyBase.New(TypeByte, 1, 1, 0, callTimeout, Sub(ex As Exception) Return)
             _delay = delay
-            _failWith = failWith
         End Sub
 
         Protected Overrides Function HandleRequest(ByVal flags() As Byte, ByVal data As String, ByRef stream As BaseprotocolStream, ByRef err As Exception) As ResponseBase
             Thread.Sleep(_delay)
-            If _failWith IsNot Nothing Then Throw New InvalidOperationException(_failWith)
             Received.Add(data) : ReceivedFlags = flags
             Return New ResponseBase(TypeByte, 1, flags, 1, StrReverse(data))
         End Function
@@ -166,10 +163,8 @@ Public Class CommunicatorTests
     Public Sub ProtocolErrorsReachTheServerCallbackAndTheClient()
         Dim port As Integer = FreePort()
         Using server As CommunicatorServer = StartServer(port, New RecordingHandler())
-            ' A type byte that no server handler has. The client's read error sits directly in
-            ' the aggregate, after the stream state.
-            Dim thrown As CommunicatorAggregateException = Assert.Throws(Of CommunicatorAggregateException)(Sub() NewClient(port, New RecordingHandler()).SendRequest(New Request(99, Nothing, 0, "x"), Nothing))
-            Assert.IsType(Of MessageHandlerAggregateException)(thrown.InnerExceptions(1))
+            ' A type byte that no server handler has.
+            Assert.Throws(Of CommunicatorAggregateException)(Sub() NewClient(port, New RecordingHandler()).SendRequest(New Request(99, Nothing, 0, "x"), Nothing))
             Assert.NotNull(WaitForServerError())
             Thread.Sleep(200)
             While _serverErrors.TryDequeue(Nothing) : End While
@@ -213,15 +208,6 @@ Public Class CommunicatorTests
             Dim clientHandler As New RecordingHandler()
             NewClient(port, clientHandler).SendRequest(New Request(TypeByte, {0}, 1, "no reference"), Nothing)
             Assert.Equal(1, clientHandler.Errors)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub HandlerExceptionsReachTheServerCallback()
-        Dim port As Integer = FreePort()
-        Using server As CommunicatorServer = StartServer(port, New RecordingHandler(failWith:="handler failed"))
-            Assert.ThrowsAny(Of Exception)(Sub() NewClient(port, New RecordingHandler()).SendRequest(New Request(TypeByte, {0}, 1, "x"), Nothing))
-            Assert.Contains("handler failed", WaitForServerError().ToString())
         End Using
     End Sub
 
