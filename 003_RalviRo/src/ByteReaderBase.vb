@@ -55,29 +55,29 @@ Public MustInherit Class ByteReaderBase
     End Function
 
     Friend Function ReadExact(toBeRead As Integer) As Byte()
-        Dim _buffer As Byte() = Read_Internal(toBeRead)
+        Dim buffer As Byte() = Read_Internal(toBeRead)
         ' A short result throws, so callers never see a partial buffer.
-        If toBeRead <= _buffer.Length Then
-            Return _buffer
+        If toBeRead <= buffer.Length Then
+            Return buffer
         Else
-            Throw New ByteReaderException(String.Format("Read too little ({0}/{1}) bytes while waiting.", _buffer.Length, toBeRead))
+            Throw New ByteReaderException(String.Format("Read too little ({0}/{1}) bytes while waiting.", buffer.Length, toBeRead))
         End If
     End Function
 
     Friend Function ReadAll(toBeRead As Integer, ByRef isComplete As Boolean) As Byte()
         ' Reads until no data is available, without using toBeRead as a limit. isComplete needs an
         ' exact match: 10 expected and 12 read gives False.
-        Dim _buffer As Byte() = Read_Internal(Integer.MaxValue)
-        isComplete = (toBeRead = _buffer.Length)
-        Return _buffer
+        Dim buffer As Byte() = Read_Internal(Integer.MaxValue)
+        isComplete = (toBeRead = buffer.Length)
+        Return buffer
     End Function
 
-    Friend Function TryReadInt32(ByRef buffer As Integer) As Boolean
+    Friend Function TryReadInt32(ByRef value As Integer) As Boolean
         ' On False, the fewer than four bytes read are already consumed from the stream.
-        Dim _buffer As Byte() = Read_Internal(4)
-        If _buffer.Length = 4 Then
+        Dim buffer As Byte() = Read_Internal(4)
+        If buffer.Length = 4 Then
             ' Uses machine byte order (BitConverter.IsLittleEndian).
-            buffer = BitConverter.ToInt32(_buffer, 0)
+            value = BitConverter.ToInt32(buffer, 0)
             Return True
         Else
             Return False

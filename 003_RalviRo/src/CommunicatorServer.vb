@@ -124,15 +124,15 @@ Public Class CommunicatorServer
                             Dim exReadMsg As Exception = Nothing
                             ' Read errors come back through exReadMsg and are only logged. The
                             ' returned response is written back either way.
-                            Dim fixResponse As ResponseBase = ReadMessage(stream, exReadMsg)
+                            Dim response As ResponseBase = ReadMessage(stream, exReadMsg)
 
                             If exReadMsg IsNot Nothing Then
                                 Log(exReadMsg)
                             End If
                             Try
-                                WriteMessage(fixResponse, stream)
-                            Catch exCreateAnotherMSg As Exception
-                                Log(exCreateAnotherMSg)
+                                WriteMessage(response, stream)
+                            Catch exWriteMsg As Exception
+                                Log(exWriteMsg)
                             End Try
                         Else
                             Log(New CommunicatorException("{0ADCF434-0696-44A3-869E-510004AF6C17}"))

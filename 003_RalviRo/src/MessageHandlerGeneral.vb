@@ -15,9 +15,9 @@ Public Class MessageHandlerGeneral
     ''' <summary>
     ''' Both arguments are required, and Nothing is rejected at once.
     ''' </summary>
-    Friend Sub New(ByVal fHandleException As ErrorResponseFactory, ByVal acceptedInnerTypes() As Int32)
-        If fHandleException Is Nothing Then Throw New System.Exception("{F8C2DF3A-E603-412C-813A-D4665F9BEC86}")
-        _errorResponseFactory = fHandleException
+    Friend Sub New(ByVal errorResponseFactory As ErrorResponseFactory, ByVal acceptedInnerTypes() As Int32)
+        If errorResponseFactory Is Nothing Then Throw New System.Exception("{F8C2DF3A-E603-412C-813A-D4665F9BEC86}")
+        _errorResponseFactory = errorResponseFactory
 
         If acceptedInnerTypes Is Nothing Then Throw New System.Exception("{28040D1C-4E19-4098-A6A8-2C5BE0DFD147}")
         _acceptedInnerTypes = acceptedInnerTypes
@@ -40,7 +40,7 @@ Public Class MessageHandlerGeneral
     ''' </summary>
     Friend Function HandleMessage(ByVal stream As Contracts.BaseprotocolStream, ByRef error_object As Exception) As ResponseBase
         Try
-            Dim generalType As Byte
+            Dim innerType As Byte
             Dim streamReader As New ByteReaderBlocking(stream)
 
             Dim specificMsgHandler As MessageHandlerSpecific = Nothing
@@ -53,9 +53,9 @@ Public Class MessageHandlerGeneral
                 Return ErrorResponse
             End If
 
-            generalType = 0
+            innerType = 0
             Try
-                generalType = streamReader.ReadSingleByte()
+                innerType = streamReader.ReadSingleByte()
             Catch ex As ByteReaderException
                 Dim exContainer As MessageHandlerException = CreateProtocolStreamException(stream)
                 error_object = New MessageHandlerAggregateException("{DBBC16AE-D9DE-49A6-9E09-5DDFA35A9CDB}", {ex, exContainer})
@@ -64,13 +64,13 @@ Public Class MessageHandlerGeneral
 
             ' The kind byte must also be in the accepted list. An accepted value other than 0, 1
             ' or 255 ends in Case Else.
-            If Not _acceptedInnerTypes.Contains(generalType) Then
+            If Not _acceptedInnerTypes.Contains(innerType) Then
                 Dim exContainer As MessageHandlerException = CreateProtocolStreamException(stream)
-                error_object = New MessageHandlerException($"{{AEF1981B-F958-4E0A-82F7-B729DED11C25}}{generalType}", exContainer)
+                error_object = New MessageHandlerException($"{{AEF1981B-F958-4E0A-82F7-B729DED11C25}}{innerType}", exContainer)
                 Return CreateErrorResponse(error_object.Message, error_object)
             End If
 
-            Select Case generalType
+            Select Case innerType
                 Case 0
                     Return specificMsgHandler.ReadRequest(streamReader, error_object)
                 Case 1
@@ -79,7 +79,7 @@ Public Class MessageHandlerGeneral
                     Return specificMsgHandler.ReadError(streamReader, error_object)
                 Case Else
                     Dim exContainer As MessageHandlerException = CreateProtocolStreamException(stream)
-                    error_object = New MessageHandlerException($"{{7358FAD9-17D0-4438-93D2-B927DB979BC0}}{generalType}", exContainer)
+                    error_object = New MessageHandlerException($"{{7358FAD9-17D0-4438-93D2-B927DB979BC0}}{innerType}", exContainer)
                     Return CreateErrorResponse(error_object.Message, error_object)
             End Select
         Catch ex As Exception
@@ -106,9 +106,9 @@ Public Class MessageHandlerGeneral
             Return Nothing
         End Try
 
-        Dim imh As MessageHandlerSpecific = Nothing
-        If _handlers.TryGetValue(msgType, imh) Then
-            Return imh
+        Dim handler As MessageHandlerSpecific = Nothing
+        If _handlers.TryGetValue(msgType, handler) Then
+            Return handler
         Else
             Dim exContainer As MessageHandlerException = CreateProtocolStreamException(reader.GetStream())
             error_object = exContainer

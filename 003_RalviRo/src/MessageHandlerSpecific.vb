@@ -44,21 +44,21 @@ Public MustInherit Class MessageHandlerSpecific
 
 #Region "Incoming"
     Friend Function ReadRequest(ByVal reader As ByteReaderBase, ByRef error_object As Exception) As ResponseBase
-        Dim bQuit As Boolean
+        Dim isComplete As Boolean
         Dim flags() As Byte = Nothing
         Dim data As String = String.Empty
         Dim ErrorResponse As ErrorResponse = Nothing
 
         ' Returns True only when flags, length and text were all read. Otherwise ErrorResponse and
         ' error_object are set.
-        bQuit = HandleIncoming(reader,
-                               _flagLengthRequest,
-                               flags,
-                               data,
-                               ErrorResponse,
-                               error_object)
+        isComplete = HandleIncoming(reader,
+                                    _flagLengthRequest,
+                                    flags,
+                                    data,
+                                    ErrorResponse,
+                                    error_object)
 
-        If bQuit Then
+        If isComplete Then
             ' The lambda captures flags and data read above. Assignments the handler makes to its
             ' err argument change only the lambda parameter and do not reach error_object.
             Return WorkOnIncomingMessage(New Func(Of Exception, ResponseBase)(Function(exUse As Exception) HandleRequest(flags, data, reader.GetStream(), exUse)), "{EDAF7DD0-8AD6-460B-BEB2-CC0BF1A7BCC3}", error_object)
@@ -68,13 +68,13 @@ Public MustInherit Class MessageHandlerSpecific
     End Function
 
     Friend Function ReadResponse(ByVal reader As ByteReaderBase, ByRef error_object As Exception) As ResponseBase
-        Dim bQuit As Boolean
+        Dim isComplete As Boolean
         Dim flags() As Byte = Nothing
         Dim data As String = String.Empty
         Dim ErrorResponse As ErrorResponse = Nothing
 
-        bQuit = HandleIncoming(reader, _flagLengthResponse, flags, data, ErrorResponse, error_object)
-        If bQuit Then
+        isComplete = HandleIncoming(reader, _flagLengthResponse, flags, data, ErrorResponse, error_object)
+        If isComplete Then
             Return WorkOnIncomingMessage(New Func(Of Exception, ResponseBase)(Function(exUse As Exception) HandleResponse(flags, data, reader.GetStream(), exUse)), "{3384C628-94F1-4E7C-A325-6733878CEE02}", error_object)
         Else
             Return ErrorResponse
@@ -82,14 +82,14 @@ Public MustInherit Class MessageHandlerSpecific
     End Function
 
     Friend Function ReadError(ByVal reader As ByteReaderBase, ByRef error_object As Exception) As ResponseBase
-        Dim bQuit As Boolean
+        Dim isComplete As Boolean
         Dim flags() As Byte = Nothing
         Dim data As String = String.Empty
 
         Dim ErrorResponse As ErrorResponse = Nothing
 
-        bQuit = HandleIncoming(reader, _flagLengthError, flags, data, ErrorResponse, error_object)
-        If bQuit Then
+        isComplete = HandleIncoming(reader, _flagLengthError, flags, data, ErrorResponse, error_object)
+        If isComplete Then
             Return WorkOnIncomingMessage(New Func(Of Exception, ResponseBase)(Function(exUse As Exception) HandleError(flags, data, exUse)), "{C5A44442-3948-433A-B894-35FD7E40A886}", error_object)
         Else
             Return ErrorResponse
@@ -124,8 +124,8 @@ Public MustInherit Class MessageHandlerSpecific
     ''' Reads strictly in wire order and stops at the first failure. Later parts are never read once
     ''' an earlier one failed.
     ''' </summary>
-    Private Function HandleIncoming(ByVal reader As ByteReaderBase, ByVal flagLength As Int32, ByRef bytRead() As Byte, ByRef data As String, ByRef ErrorResponse As ErrorResponse, ByRef doException As Exception) As Boolean
-        bytRead = ReadFlags(reader, flagLength, ErrorResponse, doException)
+    Private Function HandleIncoming(ByVal reader As ByteReaderBase, ByVal flagLength As Int32, ByRef flags() As Byte, ByRef data As String, ByRef ErrorResponse As ErrorResponse, ByRef doException As Exception) As Boolean
+        flags = ReadFlags(reader, flagLength, ErrorResponse, doException)
         If ErrorResponse IsNot Nothing Then Return False
 
         Dim intLengthMsg As Int32 = -1
@@ -238,27 +238,27 @@ Public MustInherit Class MessageHandlerSpecific
     End Function
 
     Protected Function MsgObjectToString(ByVal obj As MessageObject) As String
-        Dim bob As New StringBuilder("{DA13D6E0-A0DA-4BC1-96A8-305A1810B0B0}")
+        Dim builder As New StringBuilder("{DA13D6E0-A0DA-4BC1-96A8-305A1810B0B0}")
 
         If obj IsNot Nothing Then
-            bob.Append("{E4AE3CB3-2A93-4EBB-86AE-A81544CC49E0}")
-            bob.Append(obj.OuterType)
+            builder.Append("{E4AE3CB3-2A93-4EBB-86AE-A81544CC49E0}")
+            builder.Append(obj.OuterType)
 
-            bob.Append("{96D3C27A-626F-498F-8E89-D18F42137033}")
-            bob.Append(obj.InnerType)
+            builder.Append("{96D3C27A-626F-498F-8E89-D18F42137033}")
+            builder.Append(obj.InnerType)
 
-            bob.Append("{2904DEE4-CA9E-45AB-8CA8-B7A9F6D9867F}")
+            builder.Append("{2904DEE4-CA9E-45AB-8CA8-B7A9F6D9867F}")
             If obj.Flags IsNot Nothing Then
-                bob.Append(ByteToString(obj.Flags))
+                builder.Append(ByteToString(obj.Flags))
             End If
 
-            bob.Append("{56D8CBDA-9BF3-4376-BF6B-405C147DBFDD}")
-            bob.Append(obj.Data)
+            builder.Append("{56D8CBDA-9BF3-4376-BF6B-405C147DBFDD}")
+            builder.Append(obj.Data)
         Else
-            bob.Append("{37E69030-646F-4E91-A46C-1C07A25E48F6}")
+            builder.Append("{37E69030-646F-4E91-A46C-1C07A25E48F6}")
         End If
 
-        bob.Append(")"c) : Return bob.ToString
+        builder.Append(")"c) : Return builder.ToString
     End Function
 
     ''' <summary>
