@@ -144,8 +144,7 @@ Public MustInherit Class MessageHandlerSpecific
         Else
             Dim rtnBytes() As Byte
             Try
-                Dim bytRead() As Byte = reader.ReadExact(cntFlags)
-                rtnBytes = bytRead
+                rtnBytes = reader.ReadExact(cntFlags)
             Catch ex As ByteReaderException
                 'MessageHandler is the receiver
                 Dim exContainer As MessageHandlerException = CreateProtocolStreamException(reader.GetStream())
@@ -201,8 +200,7 @@ Public MustInherit Class MessageHandlerSpecific
 
         ' Encoding.Unicode uses two bytes per code unit. Example: a length of 10 yields 5
         ' characters.
-        Dim strData As String = MessageIOBase.Encoding.GetString(bytMsg)
-        Return strData
+        Return MessageIOBase.Encoding.GetString(bytMsg)
     End Function
 
 #Region "Helperfunctions"
@@ -258,7 +256,8 @@ Public MustInherit Class MessageHandlerSpecific
             builder.Append("{37E69030-646F-4E91-A46C-1C07A25E48F6}")
         End If
 
-        builder.Append(")"c) : Return builder.ToString
+        builder.Append(")"c)
+        Return builder.ToString
     End Function
 
     ''' <summary>
