@@ -17,7 +17,7 @@ Public Class TCPProtocolServer
             Throw New ArgumentNullException("ip must not be null")
         End If
         If port < 0 Or port > 65535 Then
-            Throw New ArgumentOutOfRangeException(String.Format("port must be between 0 and 65535", port, 0, 65535))
+            Throw New ArgumentOutOfRangeException("port must be between 0 and 65535")
         End If
 
         m_tcpip = ip
