@@ -38,10 +38,10 @@ Public NotInheritable Class InstallReport
         ' AdditionalInfo must not be Nothing; unlike Log and Exceptions it is not checked, and the
         ' loop would throw.
         Dim dongIDs As Integer() = value.AdditionalInfo
-        For Each dongData As Integer In dongIDs
-            Dim donglID As String = dongData.ToString
-            If Not existsDongleRecordWithID(donglID) Then
-                dongles.Add(newDongleInitRecord(donglID))
+        For Each dongID As Integer In dongIDs
+            Dim id As String = dongID.ToString
+            If Not existsDongleRecordWithID(id) Then
+                dongles.Add(newDongleInitRecord(id))
             End If
         Next
     End Sub

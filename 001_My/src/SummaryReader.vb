@@ -12,18 +12,18 @@ Public NotInheritable Class SummaryReader
         Try
             ' Works on a separately parsed copy of the store's current document text.
             Dim parseDoc As XDocument = XDocument.Parse(_store.ToText)
-            Dim initLogE As XElement = parseDoc.Element(XName.Get(xname_donglesE))
-            Dim actions As XElement
+            Dim donglesE As XElement = parseDoc.Element(XName.Get(xname_donglesE))
+            Dim dongle As XElement
 
             Dim listAsStr As String = String.Empty
-            ' A root not named xname_donglesE leaves initLogE Nothing, and the loop's failure
+            ' A root not named xname_donglesE leaves donglesE Nothing, and the loop's failure
             ' lands in the Catch.
-            For Each actions In From e As XElement In initLogE.Elements Where e.Name = XName.Get(xname_recordDongle)
+            For Each dongle In From e As XElement In donglesE.Elements Where e.Name = XName.Get(xname_recordDongle)
                 If String.IsNullOrEmpty(listAsStr) Then
-                    listAsStr = actions.Attribute(XName.Get(xname_node)).Value
+                    listAsStr = dongle.Attribute(XName.Get(xname_node)).Value
                 Else
                     ' Builds a list such as "3, 7" from each record's xname_node value.
-                    listAsStr = String.Format("{0}, {1}", listAsStr, actions.Attribute(XName.Get(xname_node)).Value)
+                    listAsStr = String.Format("{0}, {1}", listAsStr, dongle.Attribute(XName.Get(xname_node)).Value)
                 End If
             Next
             Return String.Format("Last dongle initialization took place at: {0}", listAsStr)
