@@ -72,13 +72,13 @@ Public NotInheritable Class InstallReport
     Private Function existsDongleRecordWithID(ByVal id As String) As Boolean
         ' Elements without the ID attribute make .Value throw; the Catch counts them as
         ' non-matching.
-        Return Enumerable.Count(Of XElement)(Enumerable.Where(Of XElement)(getDonglesElement().Elements(), Function(ByVal e As XElement) As Boolean
-                                                                                                        Try
-                                                                                                            Return (e.Attribute(xname_recordDonglIDAttr).Value = id)
-                                                                                                        Catch
-                                                                                                            Return False
-                                                                                                        End Try
-                                                                                                    End Function)) > 0
+        Return getDonglesElement().Elements().Any(Function(ByVal e As XElement) As Boolean
+                                                      Try
+                                                          Return (e.Attribute(xname_recordDonglIDAttr).Value = id)
+                                                      Catch
+                                                          Return False
+                                                      End Try
+                                                  End Function)
     End Function
 
     Private Function newDongleInitRecord(ByVal id As String) As XElement

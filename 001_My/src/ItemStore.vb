@@ -41,13 +41,13 @@ Public NotInheritable Class ItemStore
     Private Function existsDongleWithID(ByVal id As String) As Boolean
         ' Elements lacking the xname_node attribute throw inside the Try and count as
         ' non-matching.
-        Return Enumerable.Count(Of XElement)(Enumerable.Where(Of XElement)(_rootElement.Elements(), Function(e As XElement) As Boolean
-                                                                                                        Try
-                                                                                                            Return (e.Attribute(xname_node).Value = id)
-                                                                                                        Catch
-                                                                                                        End Try
-                                                                                                        Return False
-                                                                                                    End Function)) > 0
+        Return _rootElement.Elements().Any(Function(e As XElement) As Boolean
+                                               Try
+                                                   Return (e.Attribute(xname_node).Value = id)
+                                               Catch
+                                               End Try
+                                               Return False
+                                           End Function)
     End Function
 
     Private Function newDongle(ByVal d As IDescribable) As XElement
