@@ -63,7 +63,7 @@ Partial Public NotInheritable Class DongleReader
             AddEntry(unit)
             status = SproApi.FindNextUnit(_packet)
             Do While status = 0
-                unit = unit + Convert.ToUInt32(1)
+                unit += 1UI
                 AddEntry(unit)
                 status = SproApi.FindNextUnit(_packet)
             Loop
@@ -79,7 +79,7 @@ Partial Public NotInheritable Class DongleReader
         Dim buffer As New EntryBuffer()
         Dim data As Byte() = New Byte(Convert.ToInt32(buffer._size)) {}
         ' If this call fails, the entry is still added with only its ID set.
-        If SproApi.GetKeyInfoEx(_packet, 18584, unit, Convert.ToUInt32(0), data, buffer._size) = 0 Then
+        If SproApi.GetKeyInfoEx(_packet, 18584, unit, 0UI, data, buffer._size) = 0 Then
             buffer.Parse(data)
             With info
                 .SetSerialNumber(FormatSerial(buffer))
@@ -145,7 +145,7 @@ Partial Public NotInheritable Class DongleReader
     End Sub
 
     Private Function FormatSerial(ByVal buffer As EntryBuffer) As String
-        Return Hex(buffer._info.SerialHigh.ToString())
+        Return Hex(buffer._info.SerialHigh)
     End Function
 
     ''' <summary>
@@ -182,7 +182,7 @@ Partial Public NotInheritable Class DongleReader
         Public _info As SproApi.KeyInfo
 
         Public Sub New()
-            _size = Convert.ToUInt32(280)
+            _size = 280UI
             _keyBuffer = New Byte(64) {}
             _valueBuffer = New Byte(64) {}
             _hashBuffer = New Byte(32) {}

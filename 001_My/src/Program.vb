@@ -6,8 +6,7 @@ Module CommandLineHelper
     ''' True if any argument, the executable path included, equals fOptDebug.
     ''' </summary>
     Public Function HasFlag() As Boolean
-        Dim st As String() = Environment.GetCommandLineArgs
-        For Each s As String In st
+        For Each s As String In Environment.GetCommandLineArgs
             If s = fOptDebug Then
                 Return True
             End If
