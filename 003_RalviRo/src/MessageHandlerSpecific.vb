@@ -102,11 +102,11 @@ Public MustInherit Class MessageHandlerSpecific
     ''' response is returned while the handler task keeps running. A handler exception surfaces from
     ''' Wait or Result as AggregateException and is not caught here.
     ''' </summary>
-    Private Function WorkOnIncomingMessage(ByVal handleIncoming As Func(Of Exception, ResponseBase),
+    Private Function WorkOnIncomingMessage(ByVal callHandler As Func(Of Exception, ResponseBase),
                                            ByVal functionname As String, ByRef error_object As Exception) As ResponseBase
         ' A ByRef parameter cannot be used inside a lambda, hence the local copy.
         Dim exInput As Exception = error_object
-        Dim runTask As Task(Of ResponseBase) = Task.Run(Function() handleIncoming(exInput))
+        Dim runTask As Task(Of ResponseBase) = Task.Run(Function() callHandler(exInput))
         Try
             ' Wait returns False on timeout. A value of -1 waits without limit, and 0 only checks
             ' whether the task has already finished.
