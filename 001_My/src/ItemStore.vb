@@ -56,7 +56,7 @@ Public NotInheritable Class ItemStore
         ' The ID is stored twice; the duplicate check and SummaryReader read this xname_node copy,
         ' so reruns keep the first timestamp.
         dongleE.Add(New XAttribute(XName.Get(xname_node), d.GetId().ToString))
-        dongleE.Add(New XAttribute(XName.Get(xname_TypeAtrrName), d.GetDongleType()))
+        dongleE.Add(New XAttribute(XName.Get(xname_TypeAttrName), d.GetDongleType()))
         dongleE.Add(New XAttribute(XName.Get(xname_recordTimestamp), GetTimestamp))
         Return dongleE
     End Function

@@ -9,7 +9,7 @@ Namespace LicenseAdapter.Installer
         Public Const xname_recordDonglIDAttr As String = "ID"
         Public Const xname_recordTimestamp As String = "Timestamp"
         Public Const xname_node As String = "Node"
-        Public Const xname_TypeAtrrName As String = "Type"
+        Public Const xname_TypeAttrName As String = "Type"
         Public Const xname_logE As String = "Log"
         Public Const xname_recordEvent As String = "Event"
         Public Const xname_recordDescrE As String = "Description"
